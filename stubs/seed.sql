@@ -1,0 +1,4 @@
+-- Data of the stand-in's database SIMMIX for runs (the schema is 001_SIMMIXHost/sql/schema.sql).
+INSERT INTO ENTORNOS (NOMBRE, VALOR) VALUES ('URL_DESCARGAS', 'http://127.0.0.1:18080/descargas/');
+INSERT INTO VERSIONES (PRODUCTO, VERSION, HASH) VALUES ('SIMMIX', '1.0.0.0', '');
+INSERT INTO VERSIONES (PRODUCTO, VERSION, HASH) VALUES ('SIMMIX', '2.0.0.0', '');
