@@ -582,15 +582,13 @@ namespace GarvaLia
                     mAdapter.SelectCommand.CommandTimeout = 0;
 
                     var result = new DataSet(tableName);
-                    // In this overload the schema is loaded only when withMetaData is false. With
-                    // true, the table is filled without key or constraint information.
                     if (withMetaData)
                     {
+                        mAdapter.FillSchema(result, SchemaType.Source);
                         mAdapter.Fill(result);
                     }
                     else
                     {
-                        mAdapter.FillSchema(result, SchemaType.Source);
                         mAdapter.Fill(result);
                     }
                     

@@ -132,6 +132,7 @@ class SqlEngine : IDisposable
     {
         var schema = reader.GetSchemaTable();
         var columns = new List<Column>();
+        var tables = new Dictionary<string, List<(string Name, string Type, bool Pk)>>();
         foreach (DataRow r in schema.Rows)
         {
             var col = new Column
@@ -141,25 +142,36 @@ class SqlEngine : IDisposable
                 BaseColumn = r["BaseColumnName"] as string,
             };
             if (string.IsNullOrEmpty(col.BaseTable)) col.BaseTable = null;
-            FromDeclaredType(col, r["DataTypeName"] as string);
+            string declared = reader.GetDataTypeName(columns.Count);
+            if (col.BaseTable != null)
+            {
+                // The table's own declaration keeps a type's size and scale, as in DECIMAL(10,2).
+                if (!tables.TryGetValue(col.BaseTable, out var info)) tables[col.BaseTable] = info = TableInfo(col.BaseTable);
+                declared = info.FirstOrDefault(c => c.Name.Equals(col.BaseColumn, StringComparison.OrdinalIgnoreCase)).Type ?? declared;
+            }
+            FromDeclaredType(col, declared);
             columns.Add(col);
         }
         // A table's key columns count as keys only when the result holds all of them.
-        foreach (var table in columns.Where(c => c.BaseTable != null).Select(c => c.BaseTable).Distinct().ToList())
+        foreach (var (table, info) in tables)
         {
-            var pk = new List<string>();
-            using (var cmd = Db.CreateCommand())
-            {
-                cmd.CommandText = "SELECT name FROM pragma_table_info(@t) WHERE pk > 0";
-                cmd.Parameters.AddWithValue("@t", table);
-                using var r = cmd.ExecuteReader();
-                while (r.Read()) pk.Add(r.GetString(0));
-            }
-            var keys = columns.Where(c => c.BaseTable == table && pk.Contains(c.BaseColumn, StringComparer.OrdinalIgnoreCase)).ToList();
+            var pk = info.Where(c => c.Pk).Select(c => c.Name.ToUpperInvariant()).ToList();
+            var keys = columns.Where(c => c.BaseTable == table && pk.Contains(c.BaseColumn.ToUpperInvariant())).ToList();
             if (pk.Count > 0 && keys.Select(k => k.BaseColumn.ToUpperInvariant()).Distinct().Count() == pk.Count)
                 keys.ForEach(k => k.IsKey = true);
         }
         return columns;
+    }
+
+    List<(string Name, string Type, bool Pk)> TableInfo(string table)
+    {
+        var info = new List<(string, string, bool)>();
+        using var cmd = Db.CreateCommand();
+        cmd.CommandText = "SELECT name, type, pk FROM pragma_table_info(@t)";
+        cmd.Parameters.AddWithValue("@t", table);
+        using var r = cmd.ExecuteReader();
+        while (r.Read()) info.Add((r.GetString(0), r.GetString(1), r.GetInt64(2) > 0));
+        return info;
     }
 
     static void FromDeclaredType(Column col, string declared)

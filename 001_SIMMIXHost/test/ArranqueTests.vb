@@ -1,0 +1,71 @@
+Imports SIMMIX_Host
+
+''' <summary>The launcher's start-up check, run as the program starts it.</summary>
+<Collection("Lanzador")>
+Public Class ArranqueTests
+    Private ReadOnly f As StandInFixture
+
+    Public Sub New(f As StandInFixture)
+        Me.f = f
+    End Sub
+
+    <Fact>
+    Public Sub Sin_instalar_muestra_la_ventana_con_Instalar()
+        Try
+            DeleteSetting(ConstantesAplicacion.NOMBREAPLICACION, ConstantesAplicacion.APLICACIONAINSTALAR, "Path")
+        Catch ex As ArgumentException
+        End Try
+        Dim a As New Arranque
+        Assert.True(a.Visible)
+        Assert.True(a.Formulario.btnInstall.Enabled)
+        Assert.Empty(a.Mensajes)
+        a.Formulario.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Instalado_y_al_dia_arranca_SIMMIX_sin_mostrarse()
+        Dim carpeta As String = Arranque.Instalar(f.Simmix("2.0.0.0"))
+        Dim a As New Arranque
+        Assert.True(a.Formulario.IsDisposed)
+        Assert.Empty(a.Mensajes)
+        Assert.Contains("SIMMIX 2.0.0.0 started", Arranque.Arrancado(carpeta))
+    End Sub
+
+    <Fact>
+    Public Sub Sin_servidor_avisa_y_no_arranca_nada()
+        Dim carpeta As String = Arranque.Instalar(f.Simmix("2.0.0.0"))
+        Dim servidor As Object = Global.SIMMIX_Host.My.MySettings.Default("ServidorURL")
+        Global.SIMMIX_Host.My.MySettings.Default("ServidorURL") = "http://127.0.0.1:9/"
+        Try
+            Dim a As New Arranque
+            Assert.Contains("No se ha podido conectar a nuestro servidor.", a.Mensajes.Single())
+            Assert.True(a.Visible)
+            Assert.Equal("", Arranque.Arrancado(carpeta))
+            a.Formulario.Close()
+        Finally
+            Global.SIMMIX_Host.My.MySettings.Default("ServidorURL") = servidor
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Sin_el_exe_registrado_cuenta_como_no_instalado()
+        Arranque.Instalar(Nothing)
+        Dim a As New Arranque
+        Assert.True(a.Visible)
+        Assert.True(a.Formulario.btnInstall.Enabled)
+        a.Formulario.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Un_exe_que_no_arranca_da_el_aviso_de_lanzar()
+        Dim carpeta As String = Arranque.Instalar(f.Simmix("2.0.0.0"))
+        ' Without its CLI header the file keeps its version but is no program that can start here.
+        Dim exe As Byte() = File.ReadAllBytes(carpeta & "SIMMIX.exe")
+        Dim pe As Integer = BitConverter.ToInt32(exe, &H3C)
+        Array.Clear(exe, pe + 24 + If(BitConverter.ToUInt16(exe, pe + 24) = &H10B, 96, 112) + 14 * 8, 8)
+        File.WriteAllBytes(carpeta & "SIMMIX.exe", exe)
+        Dim a As New Arranque
+        Assert.Contains("Ha habido una incidencia al lanzar SIMMIX (v2.0.0.0)", a.Mensajes.Single())
+        a.Formulario.Close()
+    End Sub
+End Class
