@@ -14,6 +14,9 @@ Public Class StandInFixture
     Private ReadOnly servidor As Process
 
     Public Sub New()
+        ' The program's base folder ends in a separator, which the test domain's lacks.
+        Dim dominio As AppDomainSetup = GetType(AppDomain).GetProperty("SetupInformationNoCopy", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(AppDomain.CurrentDomain)
+        If Not dominio.ApplicationBase.EndsWith("/") Then dominio.ApplicationBase &= "/"
         Dim raiz As String = AppDomain.CurrentDomain.BaseDirectory
         While Not Directory.Exists(Path.Combine(raiz, "stubs"))
             raiz = Path.GetDirectoryName(raiz.TrimEnd("/"c))
