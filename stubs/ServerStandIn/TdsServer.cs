@@ -35,7 +35,6 @@ class TdsServer
 class TdsSession
 {
     const int PacketSize = 4096;
-    static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
     static long nextTransaction;
 
     readonly TcpClient client;
@@ -114,7 +113,6 @@ class TdsSession
 
     void Send(byte[] data)
     {
-        if (Environment.GetEnvironmentVariable("STANDIN_DEBUG") != null) Console.Error.WriteLine("OUT " + Convert.ToHexString(data));
         int offset = 0; byte id = 1;
         do
         {
@@ -155,7 +153,7 @@ class TdsSession
         engine = new SqlEngine(dataDir, catalog);
         var w = new TdsWriter();
         w.EnvChange(1, Encoding.Unicode.GetBytes(catalog), Encoding.Unicode.GetBytes("master"), true);
-        w.EnvChange(7, Collation, Array.Empty<byte>(), false);
+        w.EnvChange(7, TdsWriter.Collation, Array.Empty<byte>(), false);
         w.EnvChange(4, Encoding.Unicode.GetBytes(PacketSize.ToString()), Encoding.Unicode.GetBytes(PacketSize.ToString()), true);
         var name = Encoding.Unicode.GetBytes("SQL Server stand-in");
         w.Byte(0xAD); w.UShort(1 + 4 + 1 + name.Length + 4); w.Byte(1);
@@ -203,7 +201,6 @@ class TdsSession
 
     void Respond(string sql, IDictionary<string, object> parameters, bool rpc)
     {
-        if (Environment.GetEnvironmentVariable("STANDIN_DEBUG") != null) Console.Error.WriteLine("SQL " + sql);
         var w = new TdsWriter();
         byte doneToken = rpc ? (byte)0xFF : (byte)0xFD;
         int lastDone = -1;
@@ -298,7 +295,7 @@ class TdsReader
         byte type = Byte();
         switch (type)
         {
-            case 0x26: case 0x68: case 0x6D: case 0x6F: case 0x24:
+            case 0x26: case 0x68: case 0x6F:
             {
                 Byte();
                 int len = Byte();
@@ -308,8 +305,6 @@ class TdsReader
                 {
                     0x26 => len switch { 1 => (long)b[0], 2 => (long)BitConverter.ToInt16(b), 4 => (long)BitConverter.ToInt32(b), _ => BitConverter.ToInt64(b) },
                     0x68 => b[0] != 0,
-                    0x6D => len == 4 ? (double)BitConverter.ToSingle(b) : BitConverter.ToDouble(b),
-                    0x24 => new Guid(b).ToString(),
                     _ => len == 4
                         ? new DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b)).AddMinutes(BitConverter.ToUInt16(b, 2))
                         : new DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3.0))
@@ -325,29 +320,10 @@ class TdsReader
                 Array.Copy(Take(len - 1), m, len - 1);
                 return new decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), !positive, (byte)scale);
             }
-            case 0x28:
-            {
-                int len = Byte();
-                if (len == 0) return null;
-                var b = Take(3);
-                return DateTime.MinValue.AddDays(b[0] | (b[1] << 8) | (b[2] << 16));
-            }
-            case 0x2A:
-            {
-                int scale = Byte();
-                int len = Byte();
-                if (len == 0) return null;
-                var b = Take(len);
-                long time = 0;
-                for (int i = len - 4; i >= 0; i--) time = (time << 8) | b[i];
-                int days = b[len - 3] | (b[len - 2] << 8) | (b[len - 1] << 16);
-                return DateTime.MinValue.AddDays(days).AddTicks(time * (long)Math.Pow(10, 7 - scale));
-            }
-            case 0xE7: case 0xEF: case 0xA7: case 0xAF: case 0xA5: case 0xAD:
+            case 0xE7: case 0xA7:
             {
                 int max = UShort();
-                bool text = type != 0xA5 && type != 0xAD;
-                if (text) Take(5);
+                Take(5);
                 byte[] data;
                 if (max == 0xFFFF)
                 {
@@ -363,17 +339,7 @@ class TdsReader
                     if (len == 0xFFFF) return null;
                     data = Take(len);
                 }
-                if (!text) return data;
-                return type == 0xE7 || type == 0xEF ? Encoding.Unicode.GetString(data) : Encoding.Latin1.GetString(data);
-            }
-            case 0x63: case 0x23: case 0x22:
-            {
-                Int();
-                if (type != 0x22) Take(5);
-                int len = Int();
-                if (len == -1) return null;
-                var data = Take(len);
-                return type == 0x63 ? Encoding.Unicode.GetString(data) : type == 0x23 ? Encoding.Latin1.GetString(data) : data;
+                return type == 0xE7 ? Encoding.Unicode.GetString(data) : Encoding.Latin1.GetString(data);
             }
             default:
                 throw new InvalidOperationException("TDS type 0x" + type.ToString("X2") + " is not served by the stand-in");
@@ -440,14 +406,14 @@ class TdsWriter
                 case ColType.Float: if (c.IsKey) Byte(0x3E); else { Byte(0x6D); Byte(8); } break;
                 case ColType.Decimal: Byte(0x6A); Byte(17); Byte(38); Byte((byte)c.Scale); break;
                 case ColType.DateTime: if (c.IsKey) Byte(0x3D); else { Byte(0x6F); Byte(8); } break;
-                case ColType.NVarChar: Byte(0xE7); UShort(0xFFFF); Bytes(TdsSessionCollation); break;
+                case ColType.NVarChar: Byte(0xE7); UShort(0xFFFF); Bytes(Collation); break;
                 case ColType.VarBinary: Byte(0xA5); UShort(0xFFFF); break;
             }
             BVarChar(c.Name);
         }
     }
 
-    static readonly byte[] TdsSessionCollation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
+    public static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
 
     /// <summary>TABNAME and COLINFO: the base tables and which columns are their keys.</summary>
     public void BrowseInfo(List<Column> columns)
