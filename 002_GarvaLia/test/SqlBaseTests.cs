@@ -140,15 +140,27 @@ namespace GarvaLia.Tests
         {
             sql.executeNonQuery(f.Conexion, "CREATE TABLE lector (ID INT PRIMARY KEY, N NVARCHAR(20), D DECIMAL(10,2), T NVARCHAR(20))");
             sql.executeNonQuery(f.Conexion, "INSERT INTO lector VALUES (1, '12', 2.5, 'x'); INSERT INTO lector VALUES (2, '12.5', NULL, NULL)");
-            using (var reader = sql.getDataReader("SELECT * FROM lector WHERE ID @IN ORDER BY ID", none, new object[0], new List<string> { "1", "2" }))
+            // With a pool of one connection, the second reader opens only if disposing the first closed it.
+            Constantes_Entorno.Instance.o_conexion.ConnectionString = f.Conexion.ConnectionString + ";Max Pool Size=1;Connect Timeout=3";
+            try
             {
-                var values = new List<object>();
-                while (reader.Read())
+                for (int vez = 0; vez < 2; vez++)
                 {
-                    var r = reader;
-                    values.AddRange(new object[] { sql.selectIntegerValueOf(ref r, "N"), sql.selectDecimalValueOf(ref r, "D"), sql.selectStringValueOf(ref r, "T") });
+                    using (var reader = sql.getDataReader("SELECT * FROM lector WHERE ID @IN ORDER BY ID", none, new object[0], new List<string> { "1", "2" }))
+                    {
+                        var values = new List<object>();
+                        while (reader.Read())
+                        {
+                            var r = reader;
+                            values.AddRange(new object[] { sql.selectIntegerValueOf(ref r, "N"), sql.selectDecimalValueOf(ref r, "D"), sql.selectStringValueOf(ref r, "T") });
+                        }
+                        Assert.Equal(new object[] { 12, 2.5m, "x", 0, 0m, null }, values);
+                    }
                 }
-                Assert.Equal(new object[] { 12, 2.5m, "x", 0, 0m, null }, values);
+            }
+            finally
+            {
+                Constantes_Entorno.Instance.o_conexion.ConnectionString = f.Conexion.ConnectionString;
             }
         }
 
