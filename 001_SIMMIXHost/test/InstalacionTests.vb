@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Configuration
 Imports GarvaLia
 Imports SIMMIX_Host
@@ -23,7 +22,7 @@ Public Class InstalacionTests
         Arranque.Instalar(Nothing)
         Dim acceso As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.Desktop, "SIMMIX®.lnk")
         File.Delete(acceso)
-        Dim a As New Arranque(accion:=Sub(frm) GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm.btnInstall, {EventArgs.Empty}))
+        Dim a As New Arranque(accion:=Sub(frm) Arranque.Pulsar(frm.btnInstall))
         Assert.Empty(a.Mensajes)
         Assert.True(a.Formulario.IsDisposed)
         Assert.Equal(lanzador, Ruta())

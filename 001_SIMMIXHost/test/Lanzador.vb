@@ -82,6 +82,11 @@ Public Class Arranque
         End Get
     End Property
 
+    ''' <summary>Clicks a control as a user does (the launcher's buttons are labels).</summary>
+    Public Shared Sub Pulsar(control As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, {EventArgs.Empty})
+    End Sub
+
     ''' <summary>Registers folder as the product's install path, holding the exe at exe.</summary>
     Public Shared Function Instalar(exe As String) As String
         Dim carpeta As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar

@@ -1,7 +1,6 @@
 Imports System.Drawing
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Reflection
 Imports GarvaLia
 Imports SIMMIX_Host
 
@@ -19,7 +18,7 @@ Public Class ProxyTests
     ''' <summary>Starts the launcher, opens the dialog and runs accion on it.</summary>
     Private Shared Function ConDialogo(accion As Action(Of frmSIMMIX, frmProxy)) As Arranque
         Return New Arranque(accion:=Sub(frm)
-                                        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm.btnProxy, {EventArgs.Empty})
+                                        Arranque.Pulsar(frm.btnProxy)
                                         accion(frm, Global.SIMMIX_Host.My.MyProject.Forms.frmProxy)
                                         frm.Close()
                                     End Sub)
