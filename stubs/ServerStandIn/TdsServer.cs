@@ -184,15 +184,20 @@ class TdsSession
         string proc = nameLen == 0xFFFF ? (r.UShort() == 10 ? "sp_executesql" : "?") : r.Chars(nameLen);
         r.UShort();
         var values = new List<(string Name, object Value)>();
-        while (!r.End)
+        string refused = proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) ? null : "Only sp_executesql is served by the stand-in: " + proc;
+        try
         {
-            string name = r.Chars(r.Byte());
-            r.Byte();
-            values.Add((name, r.TypedValue()));
+            while (!r.End)
+            {
+                string name = r.Chars(r.Byte());
+                r.Byte();
+                values.Add((name, r.TypedValue()));
+            }
         }
-        if (!proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
+        catch (InvalidOperationException e) { refused = e.Message; }
+        if (refused != null)
         {
-            var w = new TdsWriter(); w.Error("Only sp_executesql is served by the stand-in: " + proc); w.Done(0xFE, 0x02, 0, 0); Send(w);
+            var w = new TdsWriter(); w.Error(refused); w.Done(0xFE, 0x02, 0, 0); Send(w);
             return;
         }
         var parameters = values.Skip(2).ToDictionary(v => v.Name, v => v.Value, StringComparer.OrdinalIgnoreCase);
@@ -295,7 +300,7 @@ class TdsReader
         byte type = Byte();
         switch (type)
         {
-            case 0x26: case 0x68: case 0x6F:
+            case 0x26: case 0x68: case 0x6D: case 0x6F:
             {
                 Byte();
                 int len = Byte();
@@ -305,6 +310,7 @@ class TdsReader
                 {
                     0x26 => len switch { 1 => (long)b[0], 2 => (long)BitConverter.ToInt16(b), 4 => (long)BitConverter.ToInt32(b), _ => BitConverter.ToInt64(b) },
                     0x68 => b[0] != 0,
+                    0x6D => len == 4 ? (double)BitConverter.ToSingle(b) : BitConverter.ToDouble(b),
                     _ => len == 4
                         ? new DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b)).AddMinutes(BitConverter.ToUInt16(b, 2))
                         : new DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3.0))
