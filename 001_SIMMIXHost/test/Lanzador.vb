@@ -1,19 +1,30 @@
 Imports System.Configuration
 Imports System.Reflection
 Imports GarvaLia
+Imports Microsoft.Win32
 Imports SIMMIX_Host
 
 ''' <summary>
 ''' Starts the stand-ins of stubs/ (start.sh) on the ports of the launcher's configuration, with
-''' fresh data, for the whole collection.
+''' fresh data, for the whole collection. The tests change the launcher's saved settings (install
+''' path, proxy) and its Desktop shortcut as the program does; Dispose puts back what was there.
 ''' </summary>
 Public Class StandInFixture
     Implements IDisposable
 
     Public ReadOnly Datos As String = Path.Combine(Path.GetTempPath(), "simmix-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly servidor As Process
+    Private ReadOnly ajustes As New Dictionary(Of String(), String(,)) From {
+        {{ConstantesAplicacion.NOMBREAPLICACION, ConstantesAplicacion.APLICACIONAINSTALAR}, Nothing}, {{"SIMMIX", "PROXY"}, Nothing}}
+    Private ReadOnly aplicacionesNuevas As New List(Of String)
+    Private ReadOnly acceso As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), ConstantesAplicacion.APLICACIONAINSTALAR & "®.lnk")
+    Private ReadOnly accesoAnterior As Byte() = If(File.Exists(acceso), File.ReadAllBytes(acceso), Nothing)
 
     Public Sub New()
+        For Each clave As String() In ajustes.Keys.ToList()
+            ajustes(clave) = GetAllSettings(clave(0), clave(1))
+            If Registry.CurrentUser.OpenSubKey("Software\VB and VBA Program Settings\" & clave(0)) Is Nothing Then aplicacionesNuevas.Add(clave(0))
+        Next
         ' The program's base folder ends in a separator, which the test domain's lacks.
         Dim dominio As AppDomainSetup = GetType(AppDomain).GetProperty("SetupInformationNoCopy", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(AppDomain.CurrentDomain)
         If Not dominio.ApplicationBase.EndsWith("/") Then dominio.ApplicationBase &= "/"
@@ -40,6 +51,16 @@ Public Class StandInFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         servidor.Kill()
+        For Each a As KeyValuePair(Of String(), String(,)) In ajustes
+            If GetAllSettings(a.Key(0), a.Key(1)) IsNot Nothing Then DeleteSetting(a.Key(0), a.Key(1))
+            For i As Integer = 0 To If(a.Value Is Nothing, -1, a.Value.GetUpperBound(0))
+                SaveSetting(a.Key(0), a.Key(1), a.Value(i, 0), a.Value(i, 1))
+            Next
+        Next
+        For Each aplicacion As String In aplicacionesNuevas
+            If Registry.CurrentUser.OpenSubKey("Software\VB and VBA Program Settings\" & aplicacion) IsNot Nothing Then DeleteSetting(aplicacion)
+        Next
+        If accesoAnterior Is Nothing Then File.Delete(acceso) Else File.WriteAllBytes(acceso, accesoAnterior)
     End Sub
 End Class
 
