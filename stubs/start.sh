@@ -1,8 +1,8 @@
 #!/usr/bin/env bash
 # Starts the stand-ins of this folder for a run of the launcher: builds the SIMMIX stand-in at
 # versions 1.0.0.0 and 2.0.0.0 into the downloads of the web server stand-in, then starts the
-# SQL Server and web server stand-in on 127.0.0.1:14330 and :18080 with a fresh data folder
-# (default stubs/data) holding the schema and seed data. It prints "ready" and keeps running.
+# SQL Server stand-in on 127.0.0.1:14330 and the web server stand-in on port 18080 with a fresh
+# data folder (default stubs/data) holding the schema and seed data. It prints "ready" and keeps running.
 set -eu
 here=$(cd "$(dirname "$0")" && pwd)
 data=${1:-$here/data}

@@ -1,7 +1,7 @@
 // STAND-IN, not the real thing: SQL Server (TDS on a loopback port, the SQL run on SQLite, one
-// database file per Initial Catalog in the data folder) and the company's web server (HTTP on
-// loopback: connection check, downloads, the SqlToDs data web service), for runs and tests on
-// machines where neither exists.
+// database file per Initial Catalog in the data folder) and the company's web server (HTTP on its
+// port, for any name of this machine: connection check, downloads, the SqlToDs data web service),
+// for runs and tests on machines where neither exists.
 // Usage: ServerStandIn --sql-port N --web-port N --data DIR [--load CATALOG=FILE.sql ...]
 // --load runs a T-SQL file on a catalog before serving. "ready" is printed once both listen.
 var options = new Dictionary<string, List<string>>();

@@ -1,4 +1,5 @@
-// Part of the company's web server stand-in (see Program.cs): HTTP on loopback. It answers the
+// Part of the company's web server stand-in (see Program.cs): HTTP on its port, for whatever name
+// this machine is reached by (a proxy needs one that is not loopback). It answers the
 // launcher's connection check, serves the product's downloads from the data folder's www/, and
 // plays the data web service: SqlToDs runs the SQL on the named database and returns a DataSet.
 using System.Data;
@@ -15,7 +16,7 @@ class WebServer
 
     public WebServer(int port, string dataDir)
     {
-        listener.Prefixes.Add($"http://127.0.0.1:{port}/");
+        listener.Prefixes.Add($"http://+:{port}/");
         this.dataDir = dataDir;
     }
 
