@@ -820,7 +820,7 @@ namespace GarvaLia
                 }
                 catch (Exception e)
                 {
-                    escribeLog(SqlExceptionHandler.getCommandText(mAdapter.SelectCommand), e);
+                    escribeLog(mAdapter == null ? query : SqlExceptionHandler.getCommandText(mAdapter.SelectCommand), e);
                     throw e;
                 }
             }
@@ -1612,7 +1612,7 @@ namespace GarvaLia
         }
         /// <summary>
         /// The connection is opened here but is not in a using block. Its lifetime is tied to the
-        /// reader returned.
+        /// reader returned, or it is closed here when the reader cannot be made.
         /// </summary>
         public SqlDataReader getDataReader(string query, string[] Parametros, object[] Valores, List<string> list = null)
         {
@@ -1647,6 +1647,7 @@ namespace GarvaLia
             catch (Exception e)
             {
                 escribeLog(SqlExceptionHandler.getCommandText(cmd), e);
+                conn.Close();
                 throw e;
             }
         }

@@ -140,10 +140,11 @@ namespace GarvaLia.Tests
         {
             sql.executeNonQuery(f.Conexion, "CREATE TABLE lector (ID INT PRIMARY KEY, N NVARCHAR(20), D DECIMAL(10,2), T NVARCHAR(20))");
             sql.executeNonQuery(f.Conexion, "INSERT INTO lector VALUES (1, '12', 2.5, 'x'); INSERT INTO lector VALUES (2, '12.5', NULL, NULL)");
-            // With a pool of one connection, the second reader opens only if disposing the first closed it.
+            // With a pool of one connection, a reader opens only if the failed one and the one before were closed.
             Constantes_Entorno.Instance.o_conexion.ConnectionString = f.Conexion.ConnectionString + ";Max Pool Size=1;Connect Timeout=3";
             try
             {
+                Assert.Throws<IndexOutOfRangeException>(() => sql.getDataReader("SELECT * FROM lector WHERE ID = @ID", new[] { "ID" }, new object[0]));
                 for (int vez = 0; vez < 2; vez++)
                 {
                     using (var reader = sql.getDataReader("SELECT * FROM lector WHERE ID @IN ORDER BY ID", none, new object[0], new List<string> { "1", "2" }))
