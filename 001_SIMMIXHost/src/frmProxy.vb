@@ -110,7 +110,7 @@ Public Class frmProxy
             SaveSetting("SIMMIX", "PROXY", "port", txtPort.Text)
             SaveSetting("SIMMIX", "PROXY", "dominio", txtDominio.Text)
             SaveSetting("SIMMIX", "PROXY", "user", TxtUser.Text)
-            SaveSetting("SIMMIX", "PROXY", "password", txtPassword.Text)
+            SaveSetting("SIMMIX", "PROXY", "password", Convert.ToBase64String(Security.Cryptography.ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(txtPassword.Text), Nothing, Security.Cryptography.DataProtectionScope.CurrentUser)))
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, Me.Text)
@@ -129,6 +129,7 @@ Public Class frmProxy
         proxy.dominio = proxyInicial.dominio
         proxy.user = proxyInicial.user
         proxy.password = proxyInicial.password
+        webDs.Proxy = proxyInicial.IwebProxy
 
         Me.Close()
     End Sub
@@ -146,6 +147,7 @@ Public Class frmProxy
         proxyInicial.dominio = proxy.dominio
         proxyInicial.user = proxy.user
         proxyInicial.password = proxy.password
+        proxyInicial.IwebProxy = webDs.Proxy
 
         ChkProxy.Checked = proxy.UsarProxy
         ChkProxyDefecto.Checked = proxy.UsarProxyDefecto

@@ -48,7 +48,7 @@ Public Class frmSIMMIX
 
 
                 ' With no server version, neither install nor update is offered, and an installed
-                ' product is still launched below.
+                ' product is still launched below (an uninstalled one shows the window).
                 If Not String.IsNullOrEmpty(versionREPO) Then
 
                     ' "NoSeHaInstalado" is the default GetSetting returns when no path is
@@ -82,6 +82,8 @@ Public Class frmSIMMIX
                                     RecuperarInstalacionActual()
                                 Else
                                     MessageBox.Show(String.Format("Ha ocurrido una incidencia al instalar {0} (v{1})", o_entornoInstalacion.producto, versionREPO), "Atención", MessageBoxButtons.OK)
+                                    ' The failed install left the path at the launcher's folder.
+                                    RecuperarInstalacionActual()
 
                                 End If
 
@@ -104,11 +106,13 @@ Public Class frmSIMMIX
                 Return
             End If
 
-            ' This is also reached when the user declines the update or the installed version is
-            ' current.
+            ' This is also reached when the user declines the update, the update fails or the
+            ' installed version is current.
             If o_entornoInstalacion.pathLocal <> "NoSeHaInstalado" Then
                 LanzarSimmix()
 
+            Else
+                Me.Opacity = 1
             End If
 
         Catch ex As Exception
@@ -119,17 +123,22 @@ Public Class frmSIMMIX
 
     ''' <summary>
     ''' Returns True when version1 counts as older than version2, which is what triggers the update
-    ''' offer. For example, "1.2.3" against "1.2.4" returns True at the third part.
+    ''' offer. For example, "1.2.3" against "1.2.4" returns True at the third part; a missing part
+    ''' counts as 0.
     ''' </summary>
     Function comparaVersiones(ByVal version1 As String, ByVal version2 As String) As Boolean
         ' recorremos los numeros de las versiones para comparar cada uno
         Dim ha As String() = version1.Split(CChar("."))
         Dim hb As String() = version2.Split(CChar("."))
-        For i As Integer = 0 To ha.Length - 1
+        For i As Integer = 0 To Math.Max(ha.Length, hb.Length) - 1
+            Dim a As Integer = If(i < ha.Length, Integer.Parse(ha(i)), 0)
+            Dim b As Integer = If(i < hb.Length, Integer.Parse(hb(i)), 0)
 
 
-            If Integer.Parse(ha(i)) < Integer.Parse(hb(i)) Then
+            If a < b Then
                 Return True
+            ElseIf a > b Then
+                Return False
             End If
         Next
         Return False
@@ -170,10 +179,10 @@ Public Class frmSIMMIX
 
         ' Disabled during the install so that a second click cannot start another one.
         btnInstall.Enabled = False
-        InstalarNuevaVersion()
+        Dim instalado As Boolean = InstalarNuevaVersion()
 
         btnInstall.Enabled = True
-        LanzarSimmix()
+        If instalado Then LanzarSimmix()
     End Sub
 
     Private Sub RecuperarInstalacionActual()
@@ -299,6 +308,7 @@ Public Class frmSIMMIX
 
         Catch ex As LaunchException
             MessageBox.Show(String.Format("Ha habido una incidencia al lanzar {0} (v{1}){2}{3}", Me.o_entornoInstalacion.producto, Me.o_entornoInstalacion.version, vbCrLf, ex.Message), "Atención", MessageBoxButtons.OK)
+            Me.Opacity = 1
 
         Catch ex As Exception
             ' Other exceptions go to the caller; from Load they end in the ex.ToString message

@@ -1,3 +1,5 @@
+Imports System.Configuration
+Imports GarvaLia
 Imports SIMMIX_Host
 
 ''' <summary>The launcher's start-up check, run as the program starts it.</summary>
@@ -48,6 +50,30 @@ Public Class ArranqueTests
     End Sub
 
     <Fact>
+    Public Sub Sin_version_en_el_servidor_y_sin_instalar_muestra_la_ventana()
+        Arranque.Instalar(Nothing)
+        Dim sql As New SqlBase
+        sql.executeNonQuery(New O_Conexion With {.ConnectionString = ConfigurationManager.ConnectionStrings("ConexionBD").ConnectionString}, "UPDATE VERSIONES SET PRODUCTO = 'OTRO'")
+        Try
+            Dim a As New Arranque
+            Assert.True(a.Visible)
+            a.Formulario.Close()
+        Finally
+            sql.executeNonQuery("UPDATE VERSIONES SET PRODUCTO = 'SIMMIX'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Solo_una_version_mayor_del_servidor_es_nueva()
+        Using frm As New frmSIMMIX
+            Assert.True(frm.comparaVersiones("1.2.3", "1.2.4"))
+            Assert.True(frm.comparaVersiones("2.0", "2.0.0.1"))
+            Assert.False(frm.comparaVersiones("2.0.0.0", "1.5.0.0"))
+            Assert.False(frm.comparaVersiones("2.0.0.0", "2.0"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Sin_el_exe_registrado_cuenta_como_no_instalado()
         Arranque.Instalar(Nothing)
         Dim a As New Arranque
@@ -66,6 +92,7 @@ Public Class ArranqueTests
         File.WriteAllBytes(carpeta & "SIMMIX.exe", exe)
         Dim a As New Arranque
         Assert.Contains("Ha habido una incidencia al lanzar SIMMIX (v2.0.0.0)", a.Mensajes.Single())
+        Assert.True(a.Visible)
         a.Formulario.Close()
     End Sub
 End Class

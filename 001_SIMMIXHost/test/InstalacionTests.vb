@@ -63,6 +63,13 @@ Public Class InstalacionTests
             Dim a As New Arranque(DialogResult.Yes)
             Assert.Contains("Ha habido una incidencia al instalar SIMMIX (v3.0.0.0)", a.Mensajes(1))
             Assert.Equal(carpeta, Ruta())
+            Assert.Contains("SIMMIX 2.0.0.0 started", Arranque.Arrancado(carpeta))
+
+            Arranque.Instalar(Nothing)
+            Dim b As New Arranque(accion:=Sub(frm) Arranque.Pulsar(frm.btnInstall))
+            Assert.Contains("Ha habido una incidencia al instalar SIMMIX", b.Mensajes.Single())
+            Assert.True(b.Visible)
+            b.Formulario.Close()
         Finally
             sql.executeNonQuery("DELETE FROM VERSIONES WHERE VERSION = '3.0.0.0'")
         End Try

@@ -62,6 +62,7 @@ Public Class ProxyTests
                        p.txtUrl.Text = "proxy.local"
                        p.txtPort.Text = "3128"
                        p.TxtUser.Text = "ana"
+                       p.txtPassword.Text = "clave"
                        p.btnGuardar.PerformClick()
                        Assert.Equal(New Uri("http://proxy.local:3128/"), CType(webDs.Proxy, WebProxy).Address)
                    End Sub)
@@ -70,6 +71,8 @@ Public Class ProxyTests
         Assert.True(leido.UsarProxy)
         Assert.Equal("proxy.local", leido.url)
         Assert.Equal("ana", CType(leido.IwebProxy.Credentials, NetworkCredential).UserName)
+        Assert.Equal("clave", CType(leido.IwebProxy.Credentials, NetworkCredential).Password)
+        Assert.NotEqual("clave", GetSetting("SIMMIX", "PROXY", "password"))
     End Sub
 
     <Fact>
@@ -77,8 +80,12 @@ Public Class ProxyTests
         ConDialogo(Sub(frm, p)
                        p.ChkProxy.Checked = True
                        Assert.True(proxy.UsarProxy)
+                       p.txtUrl.Text = "127.0.0.1"
+                       p.txtPort.Text = "9"
+                       p.btnProbar.PerformClick()
                        p.btnCancelar.PerformClick()
                        Assert.False(proxy.UsarProxy)
+                       Assert.Null(webDs.Proxy)
                    End Sub)
     End Sub
 

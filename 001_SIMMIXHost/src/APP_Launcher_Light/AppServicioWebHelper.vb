@@ -5,9 +5,9 @@ Namespace Global.APP_Launcher_Light
     Public Class AppServicioWebHelper
 
         ''' <summary>
-        ''' Fills proxy from the settings that frmProxy saves (section PROXY of the product) and
-        ''' puts it to work for the web service client and, with todosLosServicios, for every other
-        ''' web request of the program.
+        ''' Fills proxy from the settings that frmProxy saves (section PROXY of the product, the
+        ''' password protected for the current user) and puts it to work for the web service client
+        ''' and, with todosLosServicios, for every other web request of the program.
         ''' </summary>
         Public Shared Sub InicializarProxy(proxy As ClassProxy, todosLosServicios As Boolean, nombreAplicacion As String, aplicacion As String)
             proxy.UsarProxy = GetSetting(aplicacion, "PROXY", "UsarProxy", "0") <> "0"
@@ -17,6 +17,11 @@ Namespace Global.APP_Launcher_Light
             proxy.dominio = GetSetting(aplicacion, "PROXY", "dominio", "")
             proxy.user = GetSetting(aplicacion, "PROXY", "user", "")
             proxy.password = GetSetting(aplicacion, "PROXY", "password", "")
+            Try
+                proxy.password = System.Text.Encoding.UTF8.GetString(Security.Cryptography.ProtectedData.Unprotect(Convert.FromBase64String(proxy.password), Nothing, Security.Cryptography.DataProtectionScope.CurrentUser))
+            Catch ex As Exception
+                ' A password saved before frmProxy protected it is read as it stands.
+            End Try
 
             If Not proxy.UsarProxy Then
                 proxy.IwebProxy = Nothing
