@@ -117,6 +117,7 @@ Public Class frmSIMMIX
 
         Catch ex As Exception
             MessageBox.Show(ex.ToString)
+            Me.Opacity = 1
 
         End Try
     End Sub

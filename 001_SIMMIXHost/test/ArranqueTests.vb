@@ -64,6 +64,24 @@ Public Class ArranqueTests
     End Sub
 
     <Fact>
+    Public Sub Sin_base_de_datos_avisa_y_muestra_la_ventana()
+        Dim cadenas As ConnectionStringSettingsCollection = ConfigurationManager.ConnectionStrings
+        Dim buena As ConnectionStringSettings = cadenas("ConexionBD")
+        cadenas.Remove(buena)
+        cadenas.Add(New ConnectionStringSettings("ConexionBD", "Data Source=127.0.0.1,9;Connect Timeout=1"))
+        Try
+            Dim a As New Arranque
+            Assert.Contains("SqlException", a.Mensajes.Single())
+            Assert.True(a.Visible)
+            a.Formulario.Close()
+        Finally
+            cadenas.Remove("ConexionBD")
+            cadenas.Add(buena)
+            Constantes_Entorno.Instance.o_conexion.ConnectionString = buena.ConnectionString
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Solo_una_version_mayor_del_servidor_es_nueva()
         Using frm As New frmSIMMIX
             Assert.True(frm.comparaVersiones("1.2.3", "1.2.4"))
