@@ -471,7 +471,6 @@ namespace GarvaLia
                     }
 
                     cmd.Prepare();
-                    String tmp_type = cmd.CommandText.ToUpper();
 
                     for (int i = 0; i <= Parametros.Count() - 1; i++)
                     {
@@ -613,16 +612,15 @@ namespace GarvaLia
                 {
                     cmd = new SqlCommand() { Connection = myConnection, CommandText = query };
 
-                    SqlCommand mCommand = cmd;
                     if (list != null)
                     {
-                        mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                        cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                     }
-                    mCommand.Prepare();
+                    cmd.Prepare();
 
                     for (int i = 0; i <= Parametros.Count() - 1; i++)
                     {
-                        mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
+                        cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
                     }
 
                     SqlDataAdapter mAdapter = new SqlDataAdapter(cmd);
@@ -695,16 +693,15 @@ namespace GarvaLia
                 {
                     cmd = new SqlCommand() { Connection = myConnection, CommandText = query };
 
-                    SqlCommand mCommand = cmd;
                     if (list != null)
                     {
-                        mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                        cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                     }
-                    mCommand.Prepare();
+                    cmd.Prepare();
 
                     for (int i = 0; i <= Parametros.Count() - 1; i++)
                     {
-                        mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
+                        cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
                     }
 
                     SqlDataAdapter mAdapter = new SqlDataAdapter(cmd);
@@ -779,16 +776,15 @@ namespace GarvaLia
                         CommandText = query
                     };
 
-                    var mCommand = cmd;
                     if (list != null)
                     {
-                        mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                        cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                     }
-                    mCommand.Prepare();
+                    cmd.Prepare();
 
                     for (var i = 0; i <= Parametros.Count() - 1; i++)
                     {
-                        mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
+                        cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
                     }
 
                     mAdapter = new SqlDataAdapter(cmd);
@@ -1029,16 +1025,15 @@ namespace GarvaLia
                 {
                     cmd = new SqlCommand() { Connection = myConnection, CommandText = query };
 
-                    SqlCommand mCommand = cmd;
                     if (list != null)
                     {
-                        mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                        cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                     }
-                    mCommand.Prepare();
+                    cmd.Prepare();
 
                     for (int i = 0; i <= Parametros.Count() - 1; i++)
                     {
-                        mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
+                        cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
                     }
 
                     SqlDataAdapter mAdapter = new SqlDataAdapter(cmd);
@@ -1081,28 +1076,27 @@ namespace GarvaLia
                 cmd.Transaction = mTranc;
                 cmd.CommandText = query;
 
-                SqlCommand mCommand = cmd;
                 if (list != null)
                 {
                     // A one-element list is inlined directly as "='x' ". This gives the same
                     // filter as crea_IN but without the leading space.
                     if (list.Count == 1)
                     {
-                        mCommand.CommandText = mCommand.CommandText.Replace("@IN ", "='" + escapaComilla(list[0]) + "' ");
+                        cmd.CommandText = cmd.CommandText.Replace("@IN ", "='" + escapaComilla(list[0]) + "' ");
                     }
                     else
                     {
-                        mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                        cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                     }
                 }
-                mCommand.Prepare();
+                cmd.Prepare();
 
                 // In this overload Parametros may be null, meaning the query takes no parameters.
                 if (Parametros != null)
                 {
                     for (int i = 0; i <= Parametros.Count() - 1; i++)
                     {
-                        mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
+                        cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
                     }
                 }
 
@@ -1169,25 +1163,24 @@ namespace GarvaLia
                 {
                     cmd = new SqlCommand() { Connection = myConnection, CommandText = query };
 
-                    SqlCommand mCommand = cmd;
                     if (list != null)
                     {
                         if (list.Count == 1)
                         {
-                            mCommand.CommandText = mCommand.CommandText.Replace("@IN ", "='" + escapaComilla(list[0]) + "' ");
+                            cmd.CommandText = cmd.CommandText.Replace("@IN ", "='" + escapaComilla(list[0]) + "' ");
                         }
                         else
                         {
-                            mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                            cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                         }
                     }
-                    mCommand.Prepare();
+                    cmd.Prepare();
 
                     if (Parametros != null)
                     {
                         for (int i = 0; i <= Parametros.Count() - 1; i++)
                         {
-                            mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
+                            cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
                         }
                     }
 
@@ -1228,26 +1221,25 @@ namespace GarvaLia
                 {
                     cmd = new SqlCommand() { Connection = myConnection, CommandText = query };
 
-                    SqlCommand mCommand = cmd;
                     if (list != null)
                     {
                         if (list.Count == 1)
                         {
-                            mCommand.CommandText = mCommand.CommandText.Replace("@IN ", "='" + escapaComilla(list[0]) + "' ");
+                            cmd.CommandText = cmd.CommandText.Replace("@IN ", "='" + escapaComilla(list[0]) + "' ");
                         }
                         else
                         {
-                            mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                            cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                         }
                     }
-                    mCommand.Prepare();
+                    cmd.Prepare();
 
                     if (Parametros != null)
                     {
                         for (int i = 0; i <= Parametros.Count() - 1; i++)
                         {
-                            mCommand.Parameters.Add(String.Format("@{0}", Parametros[i]), TipoDatos[i]);
-                            mCommand.Parameters[String.Format("@{0}", Parametros[i])].Value = Valores[i] ?? DBNull.Value;
+                            cmd.Parameters.Add(String.Format("@{0}", Parametros[i]), TipoDatos[i]);
+                            cmd.Parameters[String.Format("@{0}", Parametros[i])].Value = Valores[i] ?? DBNull.Value;
                         }
                     }
 
@@ -1287,16 +1279,15 @@ namespace GarvaLia
                 {
                     cmd = new SqlCommand() { Connection = myConnection, CommandText = query };
 
-                    SqlCommand mCommand = cmd;
                     if (list != null)
                     {
-                        mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                        cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                     }
-                    mCommand.Prepare();
+                    cmd.Prepare();
 
                     for (int i = 0; i <= Parametros.Count() - 1; i++)
                     {
-                        mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? DBNull.Value);
+                        cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? DBNull.Value);
                     }
 
                     var mAdapter = new SqlDataAdapter(cmd);
@@ -1366,16 +1357,15 @@ namespace GarvaLia
                 {
                     cmd = new SqlCommand() { Connection = myConnection, CommandText = query };
 
-                    SqlCommand mCommand = cmd;
                     if (list != null)
                     {
-                        mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                        cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                     }
-                    mCommand.Prepare();
+                    cmd.Prepare();
 
                     for (int i = 0; i <= Parametros.Count() - 1; i++)
                     {
-                        mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
+                        cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? (object)DBNull.Value);
                     }
 
                     var mAdapter = new SqlDataAdapter(cmd);
@@ -1425,16 +1415,15 @@ namespace GarvaLia
                 {
                     cmd = new SqlCommand() { Connection = myConnection, CommandText = query };
 
-                    SqlCommand mCommand = cmd;
                     if (list != null)
                     {
-                        mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                        cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                     }
-                    mCommand.Prepare();
+                    cmd.Prepare();
 
                     for (int i = 0; i <= Parametros.Count() - 1; i++)
                     {
-                        mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? DBNull.Value);
+                        cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? DBNull.Value);
                     }
 
                     SqlDataAdapter mAdapter = new SqlDataAdapter(cmd);
@@ -1628,16 +1617,15 @@ namespace GarvaLia
                     CommandText = query
                 };
 
-                SqlCommand mCommand = cmd;
                 if (list != null)
                 {
-                    mCommand.CommandText = mCommand.CommandText.Replace("@IN ", crea_IN(list));
+                    cmd.CommandText = cmd.CommandText.Replace("@IN ", crea_IN(list));
                 }
-                mCommand.Prepare();
+                cmd.Prepare();
 
                 for (int i = 0; i <= Parametros.Count() - 1; i++)
                 {
-                    mCommand.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? DBNull.Value);
+                    cmd.Parameters.AddWithValue(String.Format("@{0}", Parametros[i]), Valores[i] ?? DBNull.Value);
                 }
 
                 // With CloseConnection, disposing the reader also closes the connection. The
