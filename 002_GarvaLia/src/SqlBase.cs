@@ -803,7 +803,7 @@ namespace GarvaLia
 
                     // An empty result returns null rather than throwing. Callers must check for
                     // null.
-                    if ((ds.Tables[0].Rows.Count > 0))
+                    if (ds.Tables[0].Rows.Count > 0)
                     {
 
                         return ds.Tables[0].Rows[0];
@@ -1383,7 +1383,7 @@ namespace GarvaLia
                     }
 
                     // An empty result gives null.
-                    if ((result.Tables[0].Rows.Count > 0))
+                    if (result.Tables[0].Rows.Count > 0)
                     {
 
                         return result.Tables[0].Rows[0];
@@ -1432,7 +1432,7 @@ namespace GarvaLia
 
                     mAdapter.Fill(ds);
 
-                    if ((ds.Tables[0].Rows.Count > 0))
+                    if (ds.Tables[0].Rows.Count > 0)
                     {
                         return ds.Tables[0].Rows[0];
                     }
@@ -1455,7 +1455,7 @@ namespace GarvaLia
         /// </summary>
         public object getParameterValue(ref object value)
         {
-            if ((value == null))
+            if (value == null)
             {
                 return DBNull.Value;
             }
@@ -1579,7 +1579,7 @@ namespace GarvaLia
         public int selectIntegerValueOf(ref SqlDataReader reader, string field)
         {
             var result = 0;
-            int.TryParse(reader[field].Equals(DBNull.Value) ? 0.ToString() : reader[field].ToString(), out result);
+            int.TryParse(reader[field].Equals(DBNull.Value) ? "0" : reader[field].ToString(), out result);
             return result;
         }
         /// <summary>
@@ -1589,7 +1589,7 @@ namespace GarvaLia
         public decimal selectDecimalValueOf(ref SqlDataReader reader, string field)
         {
             decimal result = default(decimal);
-            decimal.TryParse(reader[field].Equals(DBNull.Value) ? 0.ToString() : reader[field].ToString(), out result);
+            decimal.TryParse(reader[field].Equals(DBNull.Value) ? "0" : reader[field].ToString(), out result);
             return result;
         }
         /// <summary>
@@ -1710,7 +1710,7 @@ namespace GarvaLia
         /// </summary>
         public int [] executeMultipleNonQuery(List<SQLQuery> queriesList, bool forceAll = false)
         {
-            List<int> arrNumRowsAfff = new List<int>();
+            List<int> arrNumRowsAffected = new List<int>();
             using (var myConnection = new SqlConnection(Constantes_Entorno.Instance.o_conexion.ConnectionString))
             {
                 myConnection.Open();
@@ -1725,7 +1725,7 @@ namespace GarvaLia
                         int result = objCmd.ExecuteNonQuery();
                         if (forceAll && result == 0)
                             throw new Exception("No se procesó el registro.");
-                        arrNumRowsAfff.Add(result);
+                        arrNumRowsAffected.Add(result);
                     }
                     catch (Exception e)
                     {
@@ -1735,7 +1735,7 @@ namespace GarvaLia
                     }
                 }
                 mTransc.Commit();
-                return arrNumRowsAfff.ToArray();
+                return arrNumRowsAffected.ToArray();
             }
         }
         /// <summary>
