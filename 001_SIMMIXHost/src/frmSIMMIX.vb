@@ -129,11 +129,11 @@ Public Class frmSIMMIX
     ''' </summary>
     Function comparaVersiones(ByVal version1 As String, ByVal version2 As String) As Boolean
         ' recorremos los numeros de las versiones para comparar cada uno
-        Dim ha As String() = version1.Split(CChar("."))
-        Dim hb As String() = version2.Split(CChar("."))
-        For i As Integer = 0 To Math.Max(ha.Length, hb.Length) - 1
-            Dim a As Integer = If(i < ha.Length, Integer.Parse(ha(i)), 0)
-            Dim b As Integer = If(i < hb.Length, Integer.Parse(hb(i)), 0)
+        Dim partes1 As String() = version1.Split(CChar("."))
+        Dim partes2 As String() = version2.Split(CChar("."))
+        For i As Integer = 0 To Math.Max(partes1.Length, partes2.Length) - 1
+            Dim a As Integer = If(i < partes1.Length, Integer.Parse(partes1(i)), 0)
+            Dim b As Integer = If(i < partes2.Length, Integer.Parse(partes2(i)), 0)
 
 
             If a < b Then
@@ -145,7 +145,6 @@ Public Class frmSIMMIX
         Return False
     End Function
 
-    'comparaVersiones
     Private Sub btnProxy_Click(sender As Object, e As EventArgs) Handles btnProxy.Click
         ' Proxy settings
         Dim sfrmProxy As frmProxy
@@ -287,7 +286,6 @@ Public Class frmSIMMIX
 
     End Function
 
-    'InstalarNuevaVersion
     Private Sub btnLaunch_Click(sender As Object, e As EventArgs)
 
         LanzarSimmix()
